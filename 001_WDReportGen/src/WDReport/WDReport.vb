@@ -1,0 +1,22 @@
+Option Explicit On
+
+Imports System
+Imports System.Windows.Forms
+Imports WRD = Microsoft.Office.Interop.Word
+Imports GRA = Microsoft.Office.Interop.Graph
+Imports XL = Microsoft.Office.Interop.Excel
+
+Namespace WDReport
+    Public Structure GroupFieldStruct
+        Public Name As String
+        Public Index As Short
+    End Structure
+
+    Public Structure GroupStruct
+        ''' <summary>
+        ''' Fields is Nothing in a new GroupStruct until the array is assigned.
+        ''' </summary>
+        Public Fields() As GroupFieldStruct
+    End Structure
+
+End Namespace
