@@ -1,7 +1,7 @@
 Module Startup
     Private Const ODBC_ADD_SYS_DSN As Short = 4
     Private Const vbAPINull As Integer = 0
-    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As String) As Integer
+    Private Declare Unicode Function SQLConfigDataSource Lib "ODBCCP32.DLL" Alias "SQLConfigDataSourceW" (ByVal hwndParent As Integer, ByVal fRequest As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal lpszDriver As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal lpszAttributes As String) As Integer
     <STAThread()> _
     Public Sub Main(ByVal cmdArgs As String())
         Dim bCheck As Short

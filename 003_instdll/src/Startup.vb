@@ -91,32 +91,32 @@ Module Startup
             End If
             If strAppPath = "XLREPORTNET.DLL" Then
                 gstrAppName = "XLReportNet"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             ElseIf strAppPath = "WDREPORTNET.DLL" Then
                 gstrAppName = "WDReportNet"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             ElseIf strAppPath = "PTREPORTNET.DLL" Then
                 gstrAppName = "PTReportNet"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             ElseIf strAppPath = "EXCELREPORT.EXE" Then
                 gstrAppName = "XLReportGen"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             ElseIf strAppPath = "WORDREPORT.EXE" Then
                 gstrAppName = "WDReportGen"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             ElseIf strAppPath = "PPTREPORT.EXE" Then
                 gstrAppName = "PTReportGen"
-                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddhhmmss"), gstrAppName)) Then
+                If SaveInstallDate(gstrAppName, strEncodeDate(Format(Now, "yyyyMMddHHmmss"), gstrAppName)) Then
                 End If
             End If
         Else
             Dim objSetupForm As New SetupForm
-            objSetupForm.Show()
+            objSetupForm.ShowDialog()
         End If
     End Sub
 End Module
