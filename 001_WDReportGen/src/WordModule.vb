@@ -622,7 +622,7 @@ Module WordModule
 
         If intFormatCount > 0 Then
             If intNegtiveIndex > 0 Then
-                lngColor1 = aRange.Font.Color
+                lngColor1 = aRange.Characters(1).Font.Color
                 ' Colour 2 is read from the character after the first semicolon, or from that
                 ' semicolon when the section between is empty. Colour 3 works the same way after
                 ' the second. With "a\;b;c;d" they come from characters 6 and 8.
@@ -634,7 +634,7 @@ Module WordModule
                                               intNegtiveIndex + 1, intNegtiveIndex))
                 lngColor3 = aRange.Characters(intCharIndex).Font.Color
             Else
-                lngColor1 = aRange.Font.Color
+                lngColor1 = aRange.Characters(1).Font.Color
                 intCharIndex = CInt(IIf(Len(strFormat) - intFormatCount > 0, _
                                               intFormatCount + 1, intFormatCount))
                 lngColor2 = aRange.Characters(intCharIndex).Font.Color
@@ -734,5 +734,39 @@ Module WordModule
         wdRange.Text = " QUOTE " & Chr(34) & vntFieldValue & Chr(34) & Mid(strText, intIndex)
         wdRange = Nothing
     End Sub
+
+    '--Get the table inside a bookmark.
+    'Returns:
+    '   the first table of the bookmark's range, or Nothing when there is no such bookmark
+    '-----------------------------------------------------------------
+    Friend Function GetTableByBookmark(ByRef wdDocument As Microsoft.Office.Interop.Word.Document, ByVal strName As String) As Microsoft.Office.Interop.Word.Table
+        Try
+            If wdDocument.Bookmarks.Exists(strName) Then
+                With wdDocument.Bookmarks.Item(strName).Range
+                    If .Tables.Count > 0 Then Return .Tables(1)
+                End With
+            End If
+        Catch ex As Exception
+        End Try
+        Return Nothing
+    End Function
+
+    '--Get the chart inside a bookmark.
+    'Returns:
+    '   the chart of the first inline shape in the bookmark that has one, or Nothing
+    '-----------------------------------------------------------------
+    Friend Function GetChartByBookmark(ByRef wdDocument As Microsoft.Office.Interop.Word.Document, ByVal strName As String) As Microsoft.Office.Interop.Word.Chart
+        Try
+            If wdDocument.Bookmarks.Exists(strName) Then
+                With wdDocument.Bookmarks.Item(strName).Range
+                    For intIndex As Integer = 1 To .InlineShapes.Count
+                        If .InlineShapes(intIndex).HasChart Then Return .InlineShapes(intIndex).Chart
+                    Next
+                End With
+            End If
+        Catch ex As Exception
+        End Try
+        Return Nothing
+    End Function
 
 End Module

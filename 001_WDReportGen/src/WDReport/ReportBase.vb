@@ -626,6 +626,16 @@ ExitOfGetGroupLevel:
         Dim Height As Single
     End Structure
 
+    ' Report.ReportType and FillDirection set what these names read.
+    Friend Enum ReportTypes
+        GridReport = Report.ReportType.VarTable
+        FixTableReport = Report.ReportType.FixTable
+    End Enum
+
+    Friend Enum FillOrders
+        SameInGroupLevel = FillDirection.ByRow
+    End Enum
+
     Friend Enum NoDataActions
         DoNothing
         DeleteRange

@@ -666,9 +666,9 @@ Namespace WDReport
                         iNewStartLine(iIter) = RangeBeginRow(iIter)
                     Else
                         ' For the first record the source is the template at its original rows.
-                        ' Afterwards the source start is the end row of the outermost range plus
-                        ' the level's original begin row.
-                        iNewStartLine(iIter) = Range(0).EndCell.Row + RangeBeginRow(iIter)
+                        ' Afterwards it is the row after the outermost range plus the level's
+                        ' offset from the outermost range's original begin row.
+                        iNewStartLine(iIter) = Range(0).EndCell.Row + 1 + RangeBeginRow(iIter) - RangeBeginRow(0)
                     End If
 
                 Next
@@ -722,7 +722,7 @@ Namespace WDReport
                     If i = 0 Then
                         AryAdjustCode(iIter) = RangeBeginColumn(iIter)
                     Else
-                        AryAdjustCode(iIter) = Range(0).EndCell.Column + RangeBeginColumn(iIter)
+                        AryAdjustCode(iIter) = Range(0).EndCell.Column + 1 + RangeBeginColumn(iIter) - RangeBeginColumn(0)
                     End If
                 Next
 
@@ -1460,7 +1460,7 @@ Namespace WDReport
                     ' still at the original begin row.
                     If FillOrder = ReportBase.FillOrders.SameInGroupLevel Then
                         If IsCopyRange Then
-                            iPos1 = Range(0).EndCell.Row + RangeBeginRow(0)
+                            iPos1 = Range(0).EndCell.Row + 1
                         Else
                             iPos1 = RangeBeginRow(0)
                         End If
@@ -1471,7 +1471,7 @@ Namespace WDReport
                         Next
                     Else
                         If IsCopyRange Then
-                            iPos2 = Range(0).EndCell.Column + RangeBeginColumn(0)
+                            iPos2 = Range(0).EndCell.Column + 1
                         Else
                             iPos2 = RangeBeginColumn(0)
                         End If

@@ -19,4 +19,17 @@ Namespace WDReport
         Public Fields() As GroupFieldStruct
     End Structure
 
+    Public Class Report
+        Public Enum ReportType
+            VarTable
+            FixTable
+            Form
+        End Enum
+    End Class
+
+    Public Enum FillDirection
+        ByRow
+        ByColumn
+    End Enum
+
 End Namespace

@@ -266,6 +266,12 @@ Partial Public Class WRFunction
                             IsReady = True
                             Exit Sub
                         Else
+                            ' What a function broken by a parse error had parsed is dropped.
+                            If FunctionString <> "" Then
+                                Initialize()
+                                ReDim GroupString(MaxGroupsCount - 1)
+                                ReDim GroupRangeString(MaxGroupsCount - 1)
+                            End If
                             ParsingStatus = ParsingFlags.FunctionFlag
                         End If
                     End If

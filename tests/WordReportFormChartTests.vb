@@ -1,0 +1,64 @@
+Imports Xunit
+
+' REPORT(TYPE=FORM ...) and CHART(...) run through WordReport.exe on an SQLite table.
+Public Class WordReportFormChartTests
+    Private Const Form As String = "<document><p>Head</p><bookmark name=""Item""><p>Item <field code="" MERGEFIELD Name "">«Name»</field> costs <field code="" QUOTE Price \# 0.00 "">Price</field></p></bookmark><p>End</p></document>"
+    Private Const Chart As String = "<document><p><bookmark name=""Sales""><chart><row><c>Name</c><c>Price</c></row><row><c>x</c><c>1</c></row></chart></bookmark></p></document>"
+
+    Private Shared Function NewHarness() As WordReportHarness
+        Dim h As New WordReportHarness()
+        h.Sql("CREATE TABLE Items (Name TEXT, Price REAL)")
+        h.Sql("INSERT INTO Items VALUES ('Pen', 1.5), ('Ink', 12), ('Pad', 3.25)")
+        Return h
+    End Function
+
+    <Fact>
+    Public Sub FormRepeatsTheRangePerRecord()
+        Dim h As WordReportHarness = NewHarness()
+        Dim log As String = h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Price)" & vbLf & "SELECT Name, Price FROM Items ORDER BY rowid" & vbLf, Form)
+        Assert.Contains("[f]    Success.", log)
+        ' The paragraphs' text, one "|" after each.
+        Dim text As String = System.Text.RegularExpressions.Regex.Replace(h.Output, "</p>\s*|<[^>]*>", Function(m) If(m.Value.StartsWith("</p>"), "|", ""))
+        Assert.Contains("Head|Item Pen costs 1.50|Item Ink costs 12.00|Item Pad costs 3.25|End|", text)
+        Assert.DoesNotContain("«Name»", h.Output)
+    End Sub
+
+    <Fact>
+    Public Sub FormNoDataDelRangeRemovesTheRangeAndOtherwiseBlanksIt()
+        Dim h As WordReportHarness = NewHarness()
+        Dim log As String = h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Price NODATA=DELRANGE)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Form)
+        Assert.Contains("[f]    Success.", log)
+        Assert.DoesNotContain("costs", h.Output)
+        h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Price)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Form)
+        Assert.Contains("Item  costs </p>", h.Output.Replace("<bookmarkStart name=""Item"" />", ""))
+    End Sub
+
+    <Fact>
+    Public Sub FormCellWithNoFieldFails()
+        Dim log As String = NewHarness().Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Cost)" & vbLf & "SELECT Name, Price FROM Items" & vbLf, Form)
+        Assert.Contains("Can not find the field ""Cost""", log)
+        Assert.Contains("[f]    Failure.", log)
+    End Sub
+
+    <Fact>
+    Public Sub ChartGetsOneRowPerRecordUnderTheHeader()
+        Dim h As WordReportHarness = NewHarness()
+        Dim log As String = h.Run("@c = CHART(CHART=Sales TYPE=VAR CELL=A2,B2)" & vbLf & "SELECT Name, Price FROM Items ORDER BY rowid" & vbLf, Chart)
+        Assert.Contains("[c]    Success.", log)
+        Assert.Contains("<row><c>Name</c><c>Price</c></row><row><c>Pen</c><c>1.5</c></row><row><c>Ink</c><c>12</c></row><row><c>Pad</c><c>3.25</c></row></chart>", h.Output)
+    End Sub
+
+    <Fact>
+    Public Sub ChartNoDataDelRangeClearsTheRange()
+        Dim h As WordReportHarness = NewHarness()
+        h.Run("@c = CHART(CHART=1 CELL=A2,B2 NODATA=DELRANGE)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Chart)
+        Assert.Contains("<row><c>Name</c><c>Price</c></row></chart>", h.Output)
+    End Sub
+
+    <Fact>
+    Public Sub MissingChartFails()
+        Dim log As String = NewHarness().Run("@c = CHART(CHART=Nope CELL=A2,B2)" & vbLf & "SELECT Name, Price FROM Items" & vbLf, Chart)
+        Assert.Contains("The chart ""Nope"" does not exist.", log)
+        Assert.Contains("[c]    Failure.", log)
+    End Sub
+End Class
