@@ -34,7 +34,44 @@ Namespace Microsoft.Office.Interop.Word
         Friend Function Given(o As Object) As Boolean
             Return o IsNot Nothing AndAlso Not TypeOf o Is System.Reflection.Missing
         End Function
+
+        ''' <summary>The item of l named Index (in any case), or numbered Index from 1.</summary>
+        Friend Function ByNameOrNumber(Of T As Class)(l As List(Of T), Index As Object, name As Func(Of T, String)) As T
+            Dim x As T = Nothing
+            If TypeOf Index Is String Then
+                x = l.Find(Function(y) String.Equals(name(y), CStr(Index), StringComparison.OrdinalIgnoreCase))
+            ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= l.Count Then
+                x = l(CInt(Index) - 1)
+            End If
+            If x Is Nothing Then Throw New ArgumentException("The requested member of the collection does not exist.", "Index")
+            Return x
+        End Function
     End Module
+
+    ''' <summary>A 1-based collection whose items List gives afresh on each use.</summary>
+    Public MustInherit Class WordCollection(Of T)
+        Implements IEnumerable
+
+        Friend MustOverride Function List() As List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return List().Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(Index As Integer) As T
+            Get
+                Dim l As List(Of T) = List()
+                If Index < 1 OrElse Index > l.Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
+                Return l(Index - 1)
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return List().GetEnumerator()
+        End Function
+    End Class
 
     Public Class Application
         Private ReadOnly mDocuments As Documents
@@ -449,6 +486,7 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Tables
+        Inherits WordCollection(Of Table)
         Private ReadOnly Doc As Document
         Private ReadOnly R As Range
         Private ReadOnly Parent As Table
@@ -459,7 +497,7 @@ Namespace Microsoft.Office.Interop.Word
             Me.Parent = parent
         End Sub
 
-        Private Function List() As List(Of Table)
+        Friend Overrides Function List() As List(Of Table)
             Doc.EnsureIndex()
             Dim src As List(Of TableInfo)
             If Parent IsNot Nothing Then
@@ -472,20 +510,6 @@ Namespace Microsoft.Office.Interop.Word
             End If
             Return src.ConvertAll(Function(t) New Table(Doc, t.T))
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List().Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Table
-            Get
-                Dim l As List(Of Table) = List()
-                If Index < 1 OrElse Index > l.Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
-                Return l(Index - 1)
-            End Get
-        End Property
 
     End Class
 
@@ -543,21 +567,14 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Rows
+        Inherits WordCollection(Of Row)
         Private ReadOnly Tbl As Table
         Friend Sub New(t As Table)
             Tbl = t
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Tbl.Info().Rows.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As Row
-            Get
-                If Index < 1 OrElse Index > Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
-                Return New Row(Tbl, Tbl.Info().Rows(Index - 1).REnd)
-            End Get
-        End Property
+        Friend Overrides Function List() As List(Of Row)
+            Return Tbl.Info().Rows.ConvertAll(Function(r) New Row(Tbl, r.REnd))
+        End Function
     End Class
 
     Public Class Row
@@ -585,21 +602,18 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Columns
+        Inherits WordCollection(Of Column)
         Private ReadOnly Tbl As Table
         Friend Sub New(t As Table)
             Tbl = t
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Tbl.Info().ColumnCount()
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As Column
-            Get
-                If Index < 1 OrElse Index > Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
-                Return New Column(Tbl, Index)
-            End Get
-        End Property
+        Friend Overrides Function List() As List(Of Column)
+            Dim l As New List(Of Column)
+            For i As Integer = 1 To Tbl.Info().ColumnCount()
+                l.Add(New Column(Tbl, i))
+            Next
+            Return l
+        End Function
     End Class
 
     Public Class Column
@@ -794,15 +808,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Default Public ReadOnly Property Item(Index As Object) As Bookmark
             Get
-                Dim l As List(Of Bookmark) = List()
-                Dim b As Bookmark = Nothing
-                If TypeOf Index Is String Then
-                    b = l.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= l.Count Then
-                    b = l(CInt(Index) - 1)
-                End If
-                If b Is Nothing Then Throw New ArgumentException("The requested member of the collection does not exist.", "Index")
-                Return b
+                Return ByNameOrNumber(List(), Index, Function(b) b.Name)
             End Get
         End Property
 
@@ -842,14 +848,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Default Public ReadOnly Property Item(Index As Object) As Variable
             Get
-                Dim v As Variable = Nothing
-                If TypeOf Index Is String Then
-                    v = Doc.Vars.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= Doc.Vars.Count Then
-                    v = Doc.Vars(CInt(Index) - 1)
-                End If
-                If v Is Nothing Then Throw New ArgumentException("The requested member of the collection does not exist.", "Index")
-                Return v
+                Return ByNameOrNumber(Doc.Vars, Index, Function(v) v.Name)
             End Get
         End Property
 
@@ -930,14 +929,14 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Fields
-        Implements IEnumerable
+        Inherits WordCollection(Of Field)
         Private ReadOnly R As Range
 
         Friend Sub New(r As Range)
             Me.R = r
         End Sub
 
-        Private Function List() As List(Of Field)
+        Friend Overrides Function List() As List(Of Field)
             Dim d As Document = R.Doc, l As New List(Of Field)
             d.EnsureIndex()
             For i As Integer = R.S To R.E - 1
@@ -946,29 +945,11 @@ Namespace Microsoft.Office.Interop.Word
             Return l
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List().Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As Field
-            Get
-                Dim l As List(Of Field) = List()
-                If Index < 1 OrElse Index > l.Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
-                Return l(Index - 1)
-            End Get
-        End Property
-
         Public Function Update() As Integer
             For Each f In List()
                 f.Update()
             Next
             Return 0
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List().GetEnumerator()
         End Function
     End Class
 
@@ -1022,33 +1003,20 @@ Namespace Microsoft.Office.Interop.Word
     End Module
 
     Public Class InlineShapes
+        Inherits WordCollection(Of InlineShape)
         Private ReadOnly R As Range
 
         Friend Sub New(r As Range)
             Me.R = r
         End Sub
 
-        Private Function List() As List(Of InlineShape)
+        Friend Overrides Function List() As List(Of InlineShape)
             Dim l As New List(Of InlineShape)
             For i As Integer = R.S To R.E - 1
                 If R.Doc.Chars(i).Kind = ChKind.Picture Then l.Add(CType(R.Doc.Chars(i).Obj, InlineShape))
             Next
             Return l
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List().Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Integer) As InlineShape
-            Get
-                Dim l As List(Of InlineShape) = List()
-                If Index < 1 OrElse Index > l.Count Then Throw New ArgumentOutOfRangeException("Index", "The requested member of the collection does not exist.")
-                Return l(Index - 1)
-            End Get
-        End Property
 
         ''' <summary>Puts the picture at the range, replacing its content (at the start of the
         ''' document when no range is given).</summary>
