@@ -26,6 +26,15 @@ Public Class WordReportTableTests
     End Sub
 
     <Fact>
+    Public Sub BookmarkInACellNamesItsTable()
+        Dim output As String = Report("REPORT(TABLE=Inner CELL=A2,B2)" & vbLf & "SELECT c, p FROM o",
+            "<table><tr><td><p>first</p></td></tr></table><table><tr><td><p><bookmark name=""Inner"">C</bookmark></p></td><td><p>P</p></td></tr><tr><td><p/></td><td><p/></td></tr></table>")
+        Assert.Contains("[r]    Success.", Log)
+        Assert.Contains("<table><tr><td><p>first</p></td></tr></table>", output)
+        Assert.Contains("<tr><td><p>Ann</p></td><td><p>Paper</p></td></tr><tr><td><p>Ann</p></td><td><p>Pens</p></td></tr><tr><td><p>Bob</p></td><td><p>Ink</p></td></tr></table>", output)
+    End Sub
+
+    <Fact>
     Public Sub ColumnOrderGrowsColumnsOfTheTableGivenByIndex()
         Dim output As String = Report("REPORT(TABLE=2 FILLORDER=COL CELL=B1,B2)" & vbLf & "SELECT c, p FROM o",
             "<table><tr><td><p>first</p></td></tr></table><table><tr><td><p>C</p></td><td><p/></td></tr><tr><td><p>P</p></td><td><p/></td></tr></table>")

@@ -507,6 +507,9 @@ Namespace Microsoft.Office.Interop.Word
             Else
                 src = Doc.AllTables.FindAll(Function(t) t.T.Pos >= R.S AndAlso t.T.Pos < R.E AndAlso
                     (t.Parent Is Nothing OrElse t.Parent.T.Pos < R.S OrElse t.Parent.T.Pos >= R.E))
+                ' A range inside a table lists that table (the innermost) first.
+                Dim around As TableInfo = Doc.AllTables.FindLast(Function(t) t.T.Pos < R.S AndAlso R.E <= t.E.Pos + 1)
+                If around IsNot Nothing Then src.Insert(0, around)
             End If
             Return src.ConvertAll(Function(t) New Table(Doc, t.T))
         End Function
