@@ -24,6 +24,18 @@ Public Class WordReportFormChartTests
     End Sub
 
     <Fact>
+    Public Sub FormValueEqualToTheNextFieldNameFillsItsOwnField()
+        Dim h As New WordReportHarness()
+        h.Sql("CREATE TABLE t (Name TEXT, Cat TEXT)")
+        h.Sql("INSERT INTO t VALUES ('Pen', 'Office'), ('cat', 'Office'), ('Pad', 'Paper')")
+        h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Cat)" & vbLf & "SELECT Name, Cat FROM t ORDER BY rowid" & vbLf,
+              "<document><bookmark name=""Item""><p><field code="" MERGEFIELD Name "">«Name»</field> in <field code="" MERGEFIELD Cat "">«Cat»</field></p></bookmark></document>")
+        Dim text As String = System.Text.RegularExpressions.Regex.Replace(h.Output, "</p>\s*|<[^>]*>", Function(m) If(m.Value.StartsWith("</p>"), "|", ""))
+        Assert.Contains("Pen in Office|cat in Office|Pad in Paper|", text)
+        Assert.DoesNotContain("MERGEFIELD", h.Output)
+    End Sub
+
+    <Fact>
     Public Sub FormNoDataDelRangeRemovesTheRangeAndOtherwiseBlanksIt()
         Dim h As WordReportHarness = NewHarness()
         Dim log As String = h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Price NODATA=DELRANGE)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Form)

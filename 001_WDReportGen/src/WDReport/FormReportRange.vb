@@ -75,9 +75,16 @@ Partial Friend Class FormReport
 
                 wdFields = Range(j).WDBookmark.Range.Fields
 
+                ' All fields of the level are looked up before any is filled: a filled field
+                ' shows its value, which GetFieldByName could take for the next name.
+                Dim LevelFields(Groups(j).Fields.Count - 1) As Word.Field
+                For k = 0 To Groups(j).Fields.Count - 1
+                    LevelFields(k) = GetFieldByName(wdFields, Cells(Groups(j).Fields(k).Index).Name)
+                Next
+
                 For k = 0 To Groups(j).Fields.Count - 1
                     idx = Groups(j).Fields(k).Index
-                    Field = GetFieldByName(wdFields, Cells(idx).Name)
+                    Field = LevelFields(k)
                     If IsImageField(idx) Then
                         ' The picture takes the place of the field.
                         wdRange = Field.Result
