@@ -26,7 +26,10 @@ Friend Module XWindows
         Dim watcher As New Thread(Sub()
                                       Do Until finished
                                           For Each id In Capture("xdotool", "search --onlyvisible --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                                              If Not ids.Contains(id) Then ids.Add(id) : props.Add(Capture("xprop", "-id " & id & " _NET_WM_ICON"))
+                                              ' A window is read at its second sight, once Mono has set its icon, and
+                                              ' only then closed.
+                                              If Not ids.Contains(id) Then ids.Add(id) : props.Add(Nothing) : Continue For
+                                              If props(ids.IndexOf(id)) Is Nothing Then props(ids.IndexOf(id)) = Capture("xprop", "-id " & id & " _NET_WM_ICON")
                                               Capture("xdotool", "key --window " & id & " " & key)
                                           Next
                                           Thread.Sleep(200)
