@@ -3,12 +3,12 @@ Imports Xunit
 ' REPORT(TYPE=FORM ...) and CHART(...) run through WordReport.exe on an SQLite table.
 Public Class WordReportFormChartTests
     Private Const Form As String = "<document><p>Head</p><bookmark name=""Item""><p>Item <field code="" MERGEFIELD Name "">«Name»</field> costs <field code="" QUOTE Price \# 0.00 "">Price</field></p></bookmark><p>End</p></document>"
-    Private Const Chart As String = "<document><p><bookmark name=""Sales""><chart><row><c>Name</c><c>Price</c></row><row><c>x</c><c>1</c></row></chart></bookmark></p></document>"
+    Private Const Chart As String = "<document><p><bookmark name=""Sales""><chart><row><c>Name</c><c>Price</c><c>Note</c></row><row><c>x</c><c>1</c><c>note</c></row><row><c>Total</c><c>99</c><c>t</c></row></chart></bookmark></p></document>"
 
     Private Shared Function NewHarness() As WordReportHarness
         Dim h As New WordReportHarness()
-        h.Sql("CREATE TABLE Items (Name TEXT, Price REAL)")
-        h.Sql("INSERT INTO Items VALUES ('Pen', 1.5), ('Ink', 12), ('Pad', 3.25)")
+        h.Sql("CREATE TABLE Items (Name TEXT, Price REAL, Region TEXT)")
+        h.Sql("INSERT INTO Items VALUES ('Pen', 1.5, 'North'), ('Ink', 12, 'North'), ('Pad', 3.25, 'South'), ('Cap', 0.75, 'South')")
         Return h
     End Function
 
@@ -19,7 +19,7 @@ Public Class WordReportFormChartTests
         Assert.Contains("[f]    Success.", log)
         ' The paragraphs' text, one "|" after each.
         Dim text As String = System.Text.RegularExpressions.Regex.Replace(h.Output, "</p>\s*|<[^>]*>", Function(m) If(m.Value.StartsWith("</p>"), "|", ""))
-        Assert.Contains("Head|Item Pen costs 1.50|Item Ink costs 12.00|Item Pad costs 3.25|End|", text)
+        Assert.Contains("Head|Item Pen costs 1.50|Item Ink costs 12.00|Item Pad costs 3.25|Item Cap costs 0.75|End|", text)
         Assert.DoesNotContain("«Name»", h.Output)
     End Sub
 
@@ -53,18 +53,37 @@ Public Class WordReportFormChartTests
     End Sub
 
     <Fact>
-    Public Sub ChartGetsOneRowPerRecordUnderTheHeader()
+    Public Sub ChartGetsOneWholeTemplateRowPerRecordUnderTheHeader()
         Dim h As WordReportHarness = NewHarness()
         Dim log As String = h.Run("@c = CHART(CHART=Sales TYPE=VAR CELL=A2,B2)" & vbLf & "SELECT Name, Price FROM Items ORDER BY rowid" & vbLf, Chart)
         Assert.Contains("[c]    Success.", log)
-        Assert.Contains("<row><c>Name</c><c>Price</c></row><row><c>Pen</c><c>1.5</c></row><row><c>Ink</c><c>12</c></row><row><c>Pad</c><c>3.25</c></row></chart>", h.Output)
+        Assert.Contains("<row><c>Name</c><c>Price</c><c>Note</c></row><row><c>Pen</c><c>1.5</c><c>note</c></row><row><c>Ink</c><c>12</c><c>note</c></row>" &
+                        "<row><c>Pad</c><c>3.25</c><c>note</c></row><row><c>Cap</c><c>0.75</c><c>note</c></row><row><c>Total</c><c>99</c><c>t</c></row></chart>", h.Output)
+    End Sub
+
+    <Fact>
+    Public Sub FixChartWithCopyRangeCopiesTheTemplateRangeIntoTheRowsThere()
+        Dim h As WordReportHarness = NewHarness()
+        h.Run("@c = CHART(CHART=Sales TYPE=FIX COPYRANGE=A2:C2 CELL=A2,B2)" & vbLf & "SELECT Name, Price FROM Items WHERE Price > 1 ORDER BY rowid" & vbLf,
+              Chart.Replace("<row><c>Total</c>", "<row /><row /><row><c>Total</c>"))
+        Assert.Contains("<row><c>Pen</c><c>1.5</c><c>note</c></row><row><c>Ink</c><c>12</c><c>note</c></row><row><c>Pad</c><c>3.25</c><c>note</c></row>" &
+                        "<row><c>Total</c><c>99</c><c>t</c></row></chart>", h.Output)
+    End Sub
+
+    <Fact>
+    Public Sub ChartGroupRangeGetsACopyAboveEachGroup()
+        Dim h As WordReportHarness = NewHarness()
+        h.Run("@c = CHART(CHART=Sales TYPE=VAR CELL=A2,A3,B3 GROUP=Region GROUPRANGE=A2:B3)" & vbLf & "SELECT Region, Name, Price FROM Items ORDER BY Region, rowid" & vbLf,
+              "<document><p><bookmark name=""Sales""><chart><row><c>Name</c><c>Price</c></row><row><c /><c>g</c></row><row><c>d</c><c>1</c></row><row><c>Total</c><c>99</c></row></chart></bookmark></p></document>")
+        Assert.Contains("<row><c>Name</c><c>Price</c></row><row><c>North</c><c>g</c></row><row><c>Pen</c><c>1.5</c></row><row><c>Ink</c><c>12</c></row>" &
+                        "<row><c>South</c><c>g</c></row><row><c>Pad</c><c>3.25</c></row><row><c>Cap</c><c>0.75</c></row><row><c>Total</c><c>99</c></row></chart>", h.Output)
     End Sub
 
     <Fact>
     Public Sub ChartNoDataDelRangeClearsTheRange()
         Dim h As WordReportHarness = NewHarness()
         h.Run("@c = CHART(CHART=1 CELL=A2,B2 NODATA=DELRANGE)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Chart)
-        Assert.Contains("<row><c>Name</c><c>Price</c></row></chart>", h.Output)
+        Assert.Contains("<row><c>Name</c><c>Price</c><c>Note</c></row><row><c /><c /><c /></row><row><c>Total</c><c>99</c><c>t</c></row></chart>", h.Output)
     End Sub
 
     <Fact>
