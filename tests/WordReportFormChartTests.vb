@@ -36,6 +36,16 @@ Public Class WordReportFormChartTests
     End Sub
 
     <Fact>
+    Public Sub FormGroupWithOneRecordFillsTheTemplateInPlace()
+        Dim h As WordReportHarness = NewHarness()
+        Dim log As String = h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Region,Name GROUP=Region GROUPRANGE=Reg)" & vbLf & "SELECT Region, Name FROM Items WHERE Name = 'Pad'" & vbLf,
+            "<document><p>A heading longer than the region line</p><bookmark name=""Reg""><p>Region <field code="" MERGEFIELD Region "">«Region»</field></p>" &
+            "<bookmark name=""Item""><p>Item <field code="" MERGEFIELD Name "">«Name»</field></p></bookmark></bookmark><p>End</p></document>")
+        Assert.Contains("[f]    Success.", log)
+        Assert.Contains("Region South|Item Pad|End|", System.Text.RegularExpressions.Regex.Replace(h.Output, "</p>\s*|<[^>]*>", Function(m) If(m.Value.StartsWith("</p>"), "|", "")))
+    End Sub
+
+    <Fact>
     Public Sub FormNoDataDelRangeRemovesTheRangeAndOtherwiseBlanksIt()
         Dim h As WordReportHarness = NewHarness()
         Dim log As String = h.Run("@f = REPORT(TYPE=FORM RANGE=Item CELL=Name,Price NODATA=DELRANGE)" & vbLf & "SELECT Name, Price FROM Items WHERE 0" & vbLf, Form)

@@ -44,10 +44,11 @@ Public Class WordReportTableTests
 
     <Fact>
     Public Sub GroupValueOnlyWhereTheGroupStartsAndPageBreakEveryTwoRecords()
-        Dim output As String = Report("REPORT(TABLE=1 CELL=A2,B2 GROUP=c GROUPRANGE=A2:B2 PAGEBREAK=2)" & vbLf & "SELECT c, p FROM o ORDER BY c",
+        ' Bob's group reads as null: a null after the first record starts a group of its own.
+        Dim output As String = Report("REPORT(TABLE=1 CELL=A2,B2 GROUP=c GROUPRANGE=A2:B2 PAGEBREAK=2)" & vbLf & "SELECT NULLIF(c, 'Bob') AS c, p FROM o ORDER BY o.c",
             "<table><tr><td><p>C</p></td><td><p>P</p></td></tr><tr><td><p/></td><td><p/></td></tr></table>")
         Assert.Contains("<tr><td><p>Ann</p></td><td><p>Paper</p></td></tr><tr><td><p /></td><td><p>Pens</p></td></tr>" &
-                        "<tr><td><p pageBreakBefore=""1"">Bob</p></td><td><p>Ink</p></td></tr>", output)
+                        "<tr><td><p pageBreakBefore=""1"" /></td><td><p>Ink</p></td></tr>", output)
     End Sub
 
     <Fact>
@@ -57,6 +58,16 @@ Public Class WordReportTableTests
             "<tr><td><p>-</p></td><td><p/></td></tr><tr><td><p>total</p></td><td><p/></td></tr></table>")
         Assert.Contains("<tr><td><p>Ann</p></td><td><p>-</p></td></tr><tr><td><p>-</p></td><td><p>Paper</p></td></tr><tr><td><p>-</p></td><td><p>Pens</p></td></tr>" &
                         "<tr><td><p>Bob</p></td><td><p>-</p></td></tr><tr><td><p>-</p></td><td><p>Ink</p></td></tr><tr><td><p>total</p></td>", output)
+    End Sub
+
+    <Fact>
+    Public Sub ColumnOrderGroupRangeOfItsOwnCopiesAGroupColumnAndFormatsTheDetail()
+        Dim output As String = Report("REPORT(TABLE=1 FILLORDER=COL CELL=B1,C2,C3 GROUP=c GROUPRANGE=B1:C3 COPYRANGE=C1:C3)" & vbLf & "SELECT c, p, a FROM o ORDER BY c",
+            "<table><tr><td><p>C</p></td><td><p/></td><td><p>-</p></td><td><p>total</p></td></tr><tr><td><p>P</p></td><td><p>-</p></td><td><p/></td><td><p/></td></tr>" &
+            "<tr><td><p>A</p></td><td><p>-</p></td><td><p>0.00;<r color=""255"">-0.00</r></p></td><td><p/></td></tr></table>")
+        Assert.Contains("<tr><td><p>C</p></td><td><p>Ann</p></td><td><p>-</p></td><td><p>-</p></td><td><p>Bob</p></td><td><p>-</p></td><td><p>total</p></td></tr>" &
+                        "<tr><td><p>P</p></td><td><p>-</p></td><td><p>Paper</p></td><td><p>Pens</p></td><td><p>-</p></td><td><p>Ink</p></td><td><p /></td></tr>" &
+                        "<tr><td><p>A</p></td><td><p>-</p></td><td><p>25.50</p></td><td><p><r color=""255"">-3.20</r></p></td><td><p>-</p></td><td><p>0.00</p></td>", output)
     End Sub
 
     <Theory>

@@ -478,9 +478,9 @@ Module WordModule
             ' as three letters. For example 28 gives "AA", 703 gives "ZZ" and 704 gives "AAA".
             GetSheetCellAddress = CStr(Chr((lngColId - 2) \ 26 + 64)) & CStr(Chr(lngColId - (lngColId - 2) \ 26 * 26 + 64 - 1))
         Else
-            GetSheetCellAddress = CStr(Chr((lngColId - 2) \ 676 + 64)) & _
-                                  CStr(Chr((lngColId - (lngColId - 2) \ 676 * 676) \ 26 + 64)) & _
-                                  CStr(Chr(lngColId - (lngColId - 2) \ 676 * 676 - (lngColId - (lngColId - 2) \ 676 * 676 - 2) \ 26 * 26 + 64 - 1))
+            GetSheetCellAddress = CStr(Chr((lngColId - 28) \ 676 + 64)) & _
+                                  CStr(Chr((lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 + 64)) & _
+                                  CStr(Chr(lngColId - (lngColId - 28) \ 676 * 676 - (lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 * 26 + 64 - 1))
         End If
 
         '--row

@@ -135,7 +135,7 @@ Partial Friend Class FormReport
 
         Dim j As Short, EndLocation As Integer
 
-        If RecordCountInBuffer > 1 Then
+        If RecordCount > 1 Then
 
             Range(DataGroupLevel(i)).WDRange.Copy()
 
@@ -155,6 +155,9 @@ Partial Friend Class FormReport
             Range(DataGroupLevel(i)).WDBookmark.End = Range(DataGroupLevel(i)).Length + EndLocation
             Range(DataGroupLevel(i)).WDBookmark.Start = EndLocation
 
+        Else
+            ' A single record fills the template itself, which Run then keeps.
+            Exit Sub
         End If
 
         For j = 0 To DataGroupLevel(i) - 1
@@ -321,11 +324,11 @@ Partial Friend Class FormReport
             End If
 
         Catch ex As Exception
-            ' If a log writer is present, the error is logged and the range text becomes "#Error".
+            ' If a log writer is present, the error is logged; the range text becomes "#Error".
             If wrf.LogWriter IsNot Nothing Then
                 If wrf.LogWriter IsNot Nothing Then wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, "")
-                If Not (wdRange Is Nothing) Then wdRange.Text = "#Error"
             End If
+            If Not (wdRange Is Nothing) Then wdRange.Text = "#Error"
 
         Finally
 

@@ -106,7 +106,7 @@ Public MustInherit Class ReportBase
             intGrpLevel = dataGroups.Count - 1
             For iGrp = 0 To dataGroups.Count - 2
                 For fc = 0 To dataGroups(iGrp).Fields.Count - 1
-                    If (dataReader.GetValue(dataGroups(iGrp).Fields(fc).Index) <> FieldValueForGroup(dataGroups(iGrp).Fields(fc).Index)) Then
+                    If Not Equals(IIf(dataReader.IsDBNull(dataGroups(iGrp).Fields(fc).Index), "", dataReader.GetValue(dataGroups(iGrp).Fields(fc).Index)), FieldValueForGroup(dataGroups(iGrp).Fields(fc).Index)) Then
                         intGrpLevel = iGrp
                         GoTo ExitOfGetGroupLevel
                     End If
@@ -325,7 +325,7 @@ ExitOfGetGroupLevel:
             Next iGrp
 
             If iGrp < GroupString.Count Then
-                ReDim Preserve GroupString(iGrp)
+                ReDim Preserve GroupString(iGrp - 1)
             End If
 
 

@@ -441,7 +441,7 @@ Namespace WDReport
                 End If
 
                 'Check if IsEntireRowOrColumn for group range
-                If IsEntireRowOrColumn = False Then
+                If IsEntireRowOrColumn = False And GroupRangeString(i) <> "" Then
                     If FillOrder = ReportBase.FillOrders.SameInGroupLevel Then
                         If Regex.IsMatch(GroupRangeString(i), "[a-zA-Z]") = False Then IsEntireRowOrColumn = True
                     Else
@@ -591,7 +591,7 @@ Namespace WDReport
                     If iHeight > 0 Then
                         ' Every deletion is at the range's first row, because each deleted row
                         ' shifts the following rows up.
-                        For iIter = 1 To (RangeCount - 1) * Range(0).Height
+                        For iIter = 1 To iHeight
                             Table.Cell(Range(0).BeginCell.Row, 1).Delete(Word.WdDeleteCells.wdDeleteCellsEntireRow)
                         Next
                     End If
@@ -1026,16 +1026,16 @@ Namespace WDReport
                 End If
 
             Catch ex As Exception
-                ' Failures are written to the log and shown as "#Error" only when a log writer
-                ' exists; otherwise they are dropped silently and filling goes on.
+                ' Failures are written to the log when a log writer exists and shown as "#Error";
+                ' filling goes on.
                 If Not (wrf.LogWriter Is Nothing) Then
                     If Not (wrf.LogWriter Is Nothing) Then
                         wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
                                         "")
                     End If
-                    If Not (wdCell Is Nothing) Then
-                        wdCell.Range.Text = "#Error"
-                    End If
+                End If
+                If Not (wdCell Is Nothing) Then
+                    wdCell.Range.Text = "#Error"
                 End If
             End Try
 
@@ -1100,9 +1100,9 @@ Namespace WDReport
                         wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
                                         "")
                     End If
-                    If Not (wdRange Is Nothing) Then
-                        wdRange.Text = "#Error"
-                    End If
+                End If
+                If Not (wdRange Is Nothing) Then
+                    wdRange.Text = "#Error"
                 End If
             End Try
 
@@ -1354,7 +1354,31 @@ Namespace WDReport
                                     DataBuffer(i, Groups(j).Fields(k).Index), ImageFormat(Groups(j).Fields(k).Index))
                         Else
                             'Insert other data
-                            Table.Cell(Cells(Groups(j).Fields(k).Index).Row, Cells(Groups(j).Fields(k).Index).Column + Range(j).BeginCell.Column - RangeBeginColumn(j)).Range.Text = DataBuffer(i, Groups(j).Fields(k).Index)
+                            If Cells(Groups(j).Fields(k).Index).Format = "" Then
+                                Table.Cell(Cells(Groups(j).Fields(k).Index).Row, Cells(Groups(j).Fields(k).Index).Column + Range(j).BeginCell.Column - RangeBeginColumn(j)).Range.Text = DataBuffer(i, Groups(j).Fields(k).Index)
+                            Else
+                                With Table.Cell(Cells(Groups(j).Fields(k).Index).Row, Cells(Groups(j).Fields(k).Index).Column + Range(j).BeginCell.Column - RangeBeginColumn(j))
+
+                                    If Fields(Groups(j).Fields(k).Index).Type = DataTypes.NumericType Or Fields(Groups(j).Fields(k).Index).Type = DataTypes.DateType Then
+                                        .Range.Text = Format(DataBuffer(i, Groups(j).Fields(k).Index), Cells(Groups(j).Fields(k).Index).Format)
+                                    Else
+                                        .Range.Text = DataBuffer(i, Groups(j).Fields(k).Index)
+                                    End If
+
+                                    If Fields(Groups(j).Fields(k).Index).Type = DataTypes.NumericType Then
+                                        If Not (Cells(Groups(j).Fields(k).Index).PColor = Cells(Groups(j).Fields(k).Index).NColor And _
+                                                Cells(Groups(j).Fields(k).Index).PColor = Cells(Groups(j).Fields(k).Index).ZColor) Then
+                                            If DataBuffer(i, Groups(j).Fields(k).Index) > 0 Then
+                                                .Range.Font.Color = Cells(Groups(j).Fields(k).Index).PColor
+                                            ElseIf DataBuffer(i, Groups(j).Fields(k).Index) < 0 Then
+                                                .Range.Font.Color = Cells(Groups(j).Fields(k).Index).NColor
+                                            Else
+                                                .Range.Font.Color = Cells(Groups(j).Fields(k).Index).ZColor
+                                            End If
+                                        End If
+                                    End If
+                                End With
+                            End If
                         End If
                     Next k
 
@@ -1372,7 +1396,11 @@ Namespace WDReport
                                     Table.Cell(Cells(Groups(j).Fields(k).Index).Row, Cells(Groups(j).Fields(k).Index).Column + Range(j).BeginCell.Column - RangeBeginColumn(j)).Range.Text = DataBuffer(i, Groups(j).Fields(k).Index)
                                 Else
                                     With Table.Cell(Cells(Groups(j).Fields(k).Index).Row, Cells(Groups(j).Fields(k).Index).Column + Range(j).BeginCell.Column - RangeBeginColumn(j))
-                                        .Range.Text = Format(DataBuffer(i, Groups(j).Fields(k).Index), Cells(Groups(j).Fields(k).Index).Format)
+                                        If Fields(Groups(j).Fields(k).Index).Type = DataTypes.NumericType Or Fields(Groups(j).Fields(k).Index).Type = DataTypes.DateType Then
+                                            .Range.Text = Format(DataBuffer(i, Groups(j).Fields(k).Index), Cells(Groups(j).Fields(k).Index).Format)
+                                        Else
+                                            .Range.Text = DataBuffer(i, Groups(j).Fields(k).Index)
+                                        End If
 
                                         If Fields(Groups(j).Fields(k).Index).Type = DataTypes.NumericType Then
                                             If Not (Cells(Groups(j).Fields(k).Index).PColor = Cells(Groups(j).Fields(k).Index).NColor And _

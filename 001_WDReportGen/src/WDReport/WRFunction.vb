@@ -716,8 +716,10 @@ Partial Public Class WRFunction
                     wrf.WriteErrLog(wrf.LogWriter, "Failed to execute Table Report function.", _
                         ex.Message)
                 Finally
-                    ' Drops the reference to the Word table whether or not the report succeeded.
+                    ' Drops the reference to the Word table whether or not the report succeeded,
+                    ' and closes a reader that a failed run left open.
                     .Table = Nothing
+                    If Not (.DataReader Is Nothing) Then .DataReader.Close()
 
                 End Try
             End With
@@ -781,6 +783,8 @@ Partial Public Class WRFunction
                 Catch ex As Exception
                     wrf.WriteErrLog(wrf.LogWriter, "Failed to execute Form Report function.", _
                         ex.Message)
+                Finally
+                    If Not (.DataReader Is Nothing) Then .DataReader.Close()
                 End Try
             End With
         End If
@@ -940,9 +944,6 @@ Partial Public Class WRFunction
                                 xlChart.DataReader.Close()
                             End If
                         End If
-                        ' Excel is quit only after the reader is closed, while still inside the
-                        ' Using.
-                        .Quit()
                     End Using
                 End With
                 ExecuteExcelChart = True
@@ -950,7 +951,9 @@ Partial Public Class WRFunction
                 wrf.WriteErrLog(wrf.LogWriter, "Failed to execute Excel Chart function.", _
                     ex.Message)
             Finally
-                ' Releases the Word, worksheet and workbook references on every path.
+                ' Quits the Excel that Activate started and releases the Word, worksheet and
+                ' workbook references on every path.
+                If Not (xlWorkbook Is Nothing) Then xlWorkbook.Application.Quit()
                 wdChart = Nothing
                 xlChart.Worksheet = Nothing
                 xlWorkbook = Nothing
