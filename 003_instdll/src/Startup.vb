@@ -10,6 +10,7 @@ Module Startup
     ByRef strFileName As String)
         'Get the source path and file to be installed
         Dim lngPos As Integer
+        Dim lngWordPos As Integer
         Dim varParam As Object
         Dim intParamNo As Short
         Dim blnFlyMode As Boolean
@@ -18,12 +19,15 @@ Module Startup
         Do While strCmdLine <> ""
             lngPos = 1
             Do While lngPos <= Len(strCmdLine)
+                lngWordPos = lngPos
                 varParam = strGetWordInCmdLine(strCmdLine, lngPos, True)
                 If UCase(varParam) = "-C" Then
                     blnFlyMode = True
                 ElseIf UCase(varParam) = "-S" Then
                     blnSetup = True
                 Else
+                    ' The same word once more, read the other way for quotes.
+                    lngPos = lngWordPos
                     varParam = strGetWordInCmdLine(strCmdLine, lngPos, False)
                     Select Case intParamNo
                         Case 3
