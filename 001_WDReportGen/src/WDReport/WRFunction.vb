@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Data.OleDb
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports Graph = Microsoft.Office.Interop.Graph
-Imports Word8 = Microsoft.Office.Interop.Word
+Imports Word = Microsoft.Office.Interop.Word
 Imports System.Windows.Forms
 
 Namespace WDReport
@@ -150,7 +150,7 @@ Partial Public Class WRFunction
 
         blnCommentFlag = False
 
-        Dim subEOS As Boolean
+        Dim blnInQuote As Boolean
         Dim K As Integer = 1
         Dim strChar As String
         Dim strBuffer As String = ""
@@ -160,7 +160,7 @@ Partial Public Class WRFunction
                 strChar = Mid(strSentence, K, 1)
                 Select Case strChar
                     Case """"
-                        subEOS = True
+                        blnInQuote = True
                         strBuffer &= strChar
                         K += 1
                         Do While K <= Len(strSentence)
@@ -177,18 +177,18 @@ Partial Public Class WRFunction
                                         strBuffer &= strChar & strChar
                                         K += 2
                                     Else
-                                        subEOS = False
+                                        blnInQuote = False
                                         strBuffer &= strChar
                                     End If
                                 Else 'End of line
-                                    subEOS = False
+                                    blnInQuote = False
                                     strBuffer &= strChar
                                 End If
                             End If
-                            If subEOS = False Then Exit Do
+                            If blnInQuote = False Then Exit Do
                         Loop
                     Case "'"
-                        subEOS = True
+                        blnInQuote = True
                         strBuffer &= strChar
                         K += 1
                         Do While K <= Len(strSentence)
@@ -202,15 +202,15 @@ Partial Public Class WRFunction
                                         strBuffer &= strChar & strChar
                                         K += 2
                                     Else
-                                        subEOS = False
+                                        blnInQuote = False
                                         strBuffer &= strChar
                                     End If
                                 Else 'End of line
-                                    subEOS = False
+                                    blnInQuote = False
                                     strBuffer &= strChar
                                 End If
                             End If
-                            If subEOS = False Then Exit Do
+                            If blnInQuote = False Then Exit Do
                         Loop
                     Case "/"
                         ' Mid past the end of the line returns "", so a "/" in the last position
@@ -559,7 +559,7 @@ Partial Public Class WRFunction
     ''' Tries strSheet first as a name, then as a numeric index. Lookup errors are swallowed, and
     ''' the result is Nothing when neither works.
     ''' </summary>
-    Private Function GetWorksheet(ByVal strSheet As String) As Word8.Table
+    Private Function GetWorksheet(ByVal strSheet As String) As Word.Table
         GetWorksheet = Nothing
         Try
             GetWorksheet = wrf.Document.Worksheets(strSheet)
@@ -812,7 +812,7 @@ Partial Public Class WRFunction
     ''' through ChartData's workbook.
     ''' </summary>
     Private Function ExecuteExcelChart() As Boolean
-        Dim wdChart As Word8.Chart = Nothing
+        Dim wdChart As Word.Chart = Nothing
         Dim xlChart As ExcelChart
         Dim xlWorkbook As Excel.Workbook = Nothing
         Dim intConnIndex As Short
@@ -966,12 +966,12 @@ Partial Public Class WRFunction
     ''' and its data sheet is found by name from the chart, falling back to the first worksheet.
     ''' </summary>
     Private Function ExecuteExcel11Chart(ByRef xlWorkbook As Excel.Workbook) As Boolean
-        Dim xlChart_Renamed As Excel.Chart
+        Dim xlChartSheet As Excel.Chart
         Dim strSheetName As String
         Dim xlChart As ExcelChart
 
         ExecuteExcel11Chart = False
-        xlChart_Renamed = Nothing
+        xlChartSheet = Nothing
 
         xlChart = New ExcelChart
         Try
@@ -996,13 +996,13 @@ Partial Public Class WRFunction
                 Exit Function
             End If
             ' Charts(1) uses Excel's 1-based indexing.
-            xlChart_Renamed = CType(xlWorkbook.Charts(1), Excel.Chart)
-            If xlChart_Renamed Is Nothing Then
+            xlChartSheet = CType(xlWorkbook.Charts(1), Excel.Chart)
+            If xlChartSheet Is Nothing Then
                 wrf.WriteErrLog(wrf.LogWriter, "Unable to find the Excel chart.", "")
                 Exit Function
             End If
 
-            strSheetName = GetDataSheetNameForChart(xlChart_Renamed)
+            strSheetName = GetDataSheetNameForChart(xlChartSheet)
             If Not strSheetName = "" Then
                 xlChart.Worksheet = CType(xlWorkbook.Worksheets(strSheetName), Excel.Worksheet)
             End If
@@ -1077,14 +1077,14 @@ Partial Public Class WRFunction
                 xlChart.DataReader = cmd.ExecuteReader
                 ' Screen updating is turned on for the run and refresh, and off again afterwards.
                 wrf.Application.ScreenUpdating = True
-                With xlChart_Renamed.Application
+                With xlChartSheet.Application
                     Try
                         xlChart.Run()
                     Catch ex As Exception
                         wrf.WriteErrLog(wrf.LogWriter, "Failed to execute Excel Chart function.", _
                             ex.Message)
                     End Try
-                    xlChart_Renamed.Refresh()
+                    xlChartSheet.Refresh()
                 End With
                 wrf.Application.ScreenUpdating = False
                 If Not (xlChart.DataReader Is Nothing) Then
@@ -1099,7 +1099,7 @@ Partial Public Class WRFunction
                 ex.Message)
         Finally
             ' Releases the chart and worksheet references on every path.
-            xlChart_Renamed = Nothing
+            xlChartSheet = Nothing
             xlChart.Worksheet = Nothing
         End Try
     End Function
@@ -1231,7 +1231,7 @@ Partial Public Class WRFunction
     ''' workbook.
     ''' </summary>
     Friend Function ExecuteChart() As Boolean
-        Dim wdWrkBook As Word8.OLEFormat = Nothing
+        Dim wdWrkBook As Word.OLEFormat = Nothing
 
         ExecuteChart = False
 

@@ -1,4 +1,4 @@
-Imports Word8 = Microsoft.Office.Interop.Word
+Imports Word = Microsoft.Office.Interop.Word
 
 Namespace WDReport
 Partial Public Class WRFunction
@@ -24,7 +24,7 @@ Partial Public Class WRFunction
             Else
                 Dim astrNames(MaxItemsOfListCount - 1) As String
                 Dim intNameCount As Integer
-                Dim wdDocument As Word8.Document = wrf.Document
+                Dim wdDocument As Word.Document = wrf.Document
 
                 SplitList(NameListString, intNameCount, astrNames)
                 wrf.WriteLog(wrf.LogWriter, SQL, False)
