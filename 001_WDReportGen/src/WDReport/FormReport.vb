@@ -56,7 +56,7 @@ Partial Friend Class FormReport
 
         Dim Cellnum As Integer
         Dim i As Short, j As Short
-        Dim strCellName(1023) As String
+        Dim strCellName(MaxItemsOfListCount - 1) As String
         Dim Field As Word.Field, wdFields As Word.Fields
 
         ReDim Cells(Fields.Count - 1)
@@ -326,7 +326,7 @@ Partial Friend Class FormReport
         Catch ex As Exception
             ' If a log writer is present, the error is logged; the range text becomes "#Error".
             If wrf.LogWriter IsNot Nothing Then
-                If wrf.LogWriter IsNot Nothing Then wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, "")
+                wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, "")
             End If
             If Not (wdRange Is Nothing) Then wdRange.Text = "#Error"
 

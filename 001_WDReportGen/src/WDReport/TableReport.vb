@@ -1,8 +1,6 @@
 Imports System.Text.RegularExpressions
-Imports WDReportGen.WDReport.WordModule
 Imports WDReportGen.WDReport.StringPro
 Imports Microsoft.Office.Interop
-Imports WDReportGen.WDReport.TableReport
 
 Namespace WDReport
 
@@ -122,8 +120,8 @@ Namespace WDReport
             'Parse Value of DataGroupCell into array
             Dim bAdd As Boolean
             Dim iCellBase As Integer
-            ' 1024 slots, indexed by field number below, so Fields.Count must not exceed 1024.
-            Dim aryString(1023) As String
+            ' Indexed by field number below, so Fields.Count must not exceed MaxItemsOfListCount.
+            Dim aryString(MaxItemsOfListCount - 1) As String
 
             ReDim Cells(Fields.Count - 1)
             ReDim IsGroupField(Fields.Count - 1)
@@ -654,7 +652,7 @@ Namespace WDReport
 
             Dim rngGTemp(GroupString.Count) As RangeStruct
             Dim iNewStartLine(GroupString.Count) As Integer
-            Dim AryAdjustCode(GroupString.Count) As Integer
+            Dim iNewStartColumn(GroupString.Count) As Integer
             Dim iStart As Integer
             Dim iIter As Int16
 
@@ -720,16 +718,16 @@ Namespace WDReport
                     rngGTemp(iIter).BeginCell.Column = Range(iIter).BeginCell.Column
                     rngGTemp(iIter).EndCell.Column = Range(iIter).EndCell.Column
                     If i = 0 Then
-                        AryAdjustCode(iIter) = RangeBeginColumn(iIter)
+                        iNewStartColumn(iIter) = RangeBeginColumn(iIter)
                     Else
-                        AryAdjustCode(iIter) = Range(0).EndCell.Column + 1 + RangeBeginColumn(iIter) - RangeBeginColumn(0)
+                        iNewStartColumn(iIter) = Range(0).EndCell.Column + 1 + RangeBeginColumn(iIter) - RangeBeginColumn(0)
                     End If
                 Next
 
                 With wrf.Application.Selection
 
                     If IsCopyRange Then
-                        .SetRange(Table.Cell(1, AryAdjustCode(DataGroupLevel(i))).Range.Start, Table.Cell(1, AryAdjustCode(DataGroupLevel(i)) + Range(DataGroupLevel(i)).Width - 1).Range.End)
+                        .SetRange(Table.Cell(1, iNewStartColumn(DataGroupLevel(i))).Range.Start, Table.Cell(1, iNewStartColumn(DataGroupLevel(i)) + Range(DataGroupLevel(i)).Width - 1).Range.End)
                         .SelectColumn()
                         .Copy()
                         If i = 0 Then
@@ -984,9 +982,9 @@ Namespace WDReport
                         End With
                     End If
 
-                    ' Type 7 takes the InlineShapes path; every other value becomes the floating
-                    ' shape's WrapFormat.Type.
-                    If imfFormat.Type = 7 Then
+                    ' Inline wrapping takes the InlineShapes path; every other value becomes the
+                    ' floating shape's WrapFormat.Type.
+                    If imfFormat.Type = Word.WdWrapType.wdWrapInline Then
                         ' LinkToFile False and SaveWithDocument True embed the picture, so the
                         ' document does not depend on the file later.
                         objInLineShape = wrf.Document.InlineShapes.AddPicture(strImageFileName, False, True, wdCell.Range)
@@ -1029,10 +1027,8 @@ Namespace WDReport
                 ' Failures are written to the log when a log writer exists and shown as "#Error";
                 ' filling goes on.
                 If Not (wrf.LogWriter Is Nothing) Then
-                    If Not (wrf.LogWriter Is Nothing) Then
-                        wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
-                                        "")
-                    End If
+                    wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
+                                    "")
                 End If
                 If Not (wdCell Is Nothing) Then
                     wdCell.Range.Text = "#Error"
@@ -1060,7 +1056,7 @@ Namespace WDReport
 
                     'Clear the range before inserting the image
                     wdRange.Text = ""
-                    If imfFormat.Type = 7 Then
+                    If imfFormat.Type = Word.WdWrapType.wdWrapInline Then
                         objInLineShape = wrf.Document.InlineShapes.AddPicture(strImageFileName, False, True, wdRange)
                         With objInLineShape
                             If imfFormat.Height >= 0 And imfFormat.Width < 0 Then
@@ -1096,10 +1092,8 @@ Namespace WDReport
 
             Catch ex As Exception
                 If Not (wrf.LogWriter Is Nothing) Then
-                    If Not (wrf.LogWriter Is Nothing) Then
-                        wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
-                                        "")
-                    End If
+                    wrf.WriteErrLog(wrf.LogWriter, "Failed to insert the image file """ & strImageFileName & """. " & ex.Message, _
+                                    "")
                 End If
                 If Not (wdRange Is Nothing) Then
                     wdRange.Text = "#Error"
