@@ -315,9 +315,9 @@ Module WordModule
             If lngColId > 26 Then
                 ' For 27 to 256 two letters are built: 28 gives (27\26)=1, which is "A", and
                 ' 28-26=2, which is "B", so the result is "AB". 256 gives "IV".
-                GetCellAddress = CStr(Chr((lngColId - 1) \ 26 + 64)) & CStr(Chr(lngColId - (lngColId - 1) \ 26 * 26 + 64))
+                GetCellAddress = Chr((lngColId - 1) \ 26 + 64) & Chr(lngColId - (lngColId - 1) \ 26 * 26 + 64)
             Else
-                GetCellAddress = CStr(Chr(lngColId + 64))
+                GetCellAddress = Chr(lngColId + 64)
             End If
         End If
 
@@ -328,7 +328,7 @@ Module WordModule
             If lngRowId > 65536 Or lngRowId < 0 Then
                 GetCellAddress = ""
             Else
-                GetCellAddress = GetCellAddress & CStr(lngRowId)
+                GetCellAddress = GetCellAddress & lngRowId
             End If
         End If
     End Function
@@ -472,15 +472,15 @@ Module WordModule
         ElseIf lngColId = 1 Then
             GetSheetCellAddress = "0"
         ElseIf lngColId <= 27 Then
-            GetSheetCellAddress = CStr(Chr(lngColId - 1 + 64))
+            GetSheetCellAddress = Chr(lngColId - 1 + 64)
         ElseIf lngColId <= 703 Then
             ' Column 1 is written as "0", 2 to 27 as A to Z, 28 to 703 as AA to ZZ, and from 704
             ' as three letters. For example 28 gives "AA", 703 gives "ZZ" and 704 gives "AAA".
-            GetSheetCellAddress = CStr(Chr((lngColId - 2) \ 26 + 64)) & CStr(Chr(lngColId - (lngColId - 2) \ 26 * 26 + 64 - 1))
+            GetSheetCellAddress = Chr((lngColId - 2) \ 26 + 64) & Chr(lngColId - (lngColId - 2) \ 26 * 26 + 64 - 1)
         Else
-            GetSheetCellAddress = CStr(Chr((lngColId - 28) \ 676 + 64)) & _
-                                  CStr(Chr((lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 + 64)) & _
-                                  CStr(Chr(lngColId - (lngColId - 28) \ 676 * 676 - (lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 * 26 + 64 - 1))
+            GetSheetCellAddress = Chr((lngColId - 28) \ 676 + 64) & _
+                                  Chr((lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 + 64) & _
+                                  Chr(lngColId - (lngColId - 28) \ 676 * 676 - (lngColId - (lngColId - 28) \ 676 * 676 - 2) \ 26 * 26 + 64 - 1)
         End If
 
         '--row
@@ -490,7 +490,7 @@ Module WordModule
         Else
             ' Rows are written one lower than their id, so row id 1 becomes "0" and column 2, row
             ' 6 reads "A5".
-            GetSheetCellAddress = GetSheetCellAddress & CStr(lngRowId - 1)
+            GetSheetCellAddress = GetSheetCellAddress & (lngRowId - 1)
         End If
     End Function
 
@@ -665,12 +665,13 @@ Module WordModule
         GetFieldByName = Nothing
         For Each aField In wdFields
             lngFieldType = aField.Type
-            ' Only field types 35 and 59 are compared, case-insensitively, against their displayed
-            ' result. The first match is returned.
-            If (lngFieldType = 35) Or (lngFieldType = 59) Then
+            ' Only QUOTE and MERGEFIELD fields are compared, case-insensitively, against their
+            ' displayed result. The first match is returned.
+            If (lngFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldQuote) Or
+               (lngFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldMergeField) Then
                 strFieldName = aField.Result.Text
-                If lngFieldType = 59 Then
-                    ' For type 59 the first and last characters are dropped, so "xNamex" compares
+                If lngFieldType = Microsoft.Office.Interop.Word.WdFieldType.wdFieldMergeField Then
+                    ' For MERGEFIELD the first and last characters are dropped, so "xNamex" compares
                     ' as "Name". A result shorter than two characters makes Mid throw, because the
                     ' length goes negative, and nothing here catches it.
                     strFieldName = Mid(strFieldName, 2, Len(strFieldName) - 2)
