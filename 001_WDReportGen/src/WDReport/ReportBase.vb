@@ -522,11 +522,11 @@ ExitOfGetGroupLevel:
     End Sub
     Protected Function ParsePageBreak() As Boolean
 
-        Dim intStrLen As Integer
+        Dim intPos As Integer
         Dim strPageBreakList As String
-        Dim intHDPos As Integer
-        Dim strHDValue As String = ""
-        Dim strHDWord As String
+        Dim intGPos As Integer
+        Dim strValue As String = ""
+        Dim strWord As String
 
         ParsePageBreak = False
         PageBreakByRecord = 0
@@ -534,35 +534,35 @@ ExitOfGetGroupLevel:
         PageBreakGroupLevel = 0
 
         If PageBreakString <> "" Then
-            intStrLen = 1
-            Do While intStrLen <= Len(PageBreakString)
-                strHDWord = StringPro.strGetWordBySymbol(PageBreakString, intStrLen, True)
+            intPos = 1
+            Do While intPos <= Len(PageBreakString)
+                strWord = StringPro.strGetWordBySymbol(PageBreakString, intPos, True)
 
-                If strHDWord = "," And strHDValue = "," Then
+                If strWord = "," And strValue = "," Then
                     strPageBreakList = ""
                     ' so I don't check it again
                 Else
                     ' Remove wrapping quotations (e.g. "xyz") or square brackets (e.g. [xyz])
-                    strHDValue = StringPro.strTrimQuotation(strHDWord)
+                    strValue = StringPro.strTrimQuotation(strWord)
 
-                    If strHDValue <> "," Then
-                        strPageBreakList = UCase(strHDValue) ' Standardized page break list
+                    If strValue <> "," Then
+                        strPageBreakList = UCase(strValue) ' Standardized page break list
 
                         ' Page break by group
-                        intHDPos = InStr(strPageBreakList, "G") ' look for "G" in strPageBreakList
+                        intGPos = InStr(strPageBreakList, "G") ' look for "G" in strPageBreakList
                         ' An item is read as a group break only while no group break has been
                         ' accepted; otherwise it falls to the record branch. For example, "3G2"
                         ' means a break after every 3 groups at level 2, and "3G" uses level 1.
-                        If intHDPos > 0 And PageBreakByGroup <= 0 Then
-                            strHDWord = Mid(strPageBreakList, intHDPos + 1) ' get the string after "G"
-                            If strHDWord = "" Then ' only "G", no group level given. use top group level
+                        If intGPos > 0 And PageBreakByGroup <= 0 Then
+                            strWord = Mid(strPageBreakList, intGPos + 1) ' get the string after "G"
+                            If strWord = "" Then ' only "G", no group level given. use top group level
                                 PageBreakGroupLevel = 1
-                            ElseIf IsNumeric(strHDWord) Then
-                                PageBreakGroupLevel = CType(strHDWord, Short) ' get group level defined after "G"
+                            ElseIf IsNumeric(strWord) Then
+                                PageBreakGroupLevel = CType(strWord, Short) ' get group level defined after "G"
                             End If
-                            strHDWord = Left(strPageBreakList, intHDPos - 1) ' get the string before "G"
-                            If IsNumeric(strHDWord) Then
-                                PageBreakByGroup = CType(strHDWord, Short) ' number defined before "G"
+                            strWord = Left(strPageBreakList, intGPos - 1) ' get the string before "G"
+                            If IsNumeric(strWord) Then
+                                PageBreakByGroup = CType(strWord, Short) ' number defined before "G"
                             End If
                             ' The level is 1-based and must not exceed the number of group
                             ' strings. A bare "G" has no count before it and is rejected.
@@ -578,13 +578,13 @@ ExitOfGetGroupLevel:
                             ' "5R" and "5" both mean a break after every 5 records. Numbers above
                             ' 32767 make the conversion throw, and that is not caught here.
                             If Right(strPageBreakList, 1) = "R" Then ' look for "R' at the end
-                                strHDWord = Left(strPageBreakList, Len(strPageBreakList) - 1) ' get the string before "R"
+                                strWord = Left(strPageBreakList, Len(strPageBreakList) - 1) ' get the string before "R"
                             Else
-                                strHDWord = strPageBreakList ' no "R" at the end. get the whole string
+                                strWord = strPageBreakList ' no "R" at the end. get the whole string
                             End If
 
-                            If IsNumeric(strHDWord) Then
-                                PageBreakByRecord = CType(strHDWord, Short) ' number defined before "R"
+                            If IsNumeric(strWord) Then
+                                PageBreakByRecord = CType(strWord, Short) ' number defined before "R"
                             End If
                             If PageBreakByRecord > 0 Then
                                 ParsePageBreak = True
