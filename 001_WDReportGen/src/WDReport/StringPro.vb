@@ -27,9 +27,6 @@ Module StringPro
         Dim blnQuote As Boolean
         Dim char1 As String 'Current Char in Sentence
         Dim char2 As String 'Next Char in Sentence
-        Dim strWordInCmdLine As String
-
-        strWordInCmdLine = ""
 
         Call SkipSpace(strSentence, lngPos)
         blnQuote = False
@@ -42,7 +39,6 @@ Module StringPro
                     If blnQuote = True Then
                         strGetWordInCmdLine = strGetWordInCmdLine & char1
                     Else
-                        strWordInCmdLine = strGetWordInCmdLine
                         Exit Do
                     End If
                 Case """" 'Quotation Mark
@@ -70,7 +66,7 @@ Module StringPro
                     If lngPos + 1 <= Len(strSentence) Then
                         If Asc(Mid(strSentence, lngPos + 1, 1)) = 34 Then
                             lngPos = lngPos + 1
-                            char1 = CChar("""")
+                            char1 = """"
                         End If
                     End If
                     strGetWordInCmdLine = strGetWordInCmdLine & char1
@@ -79,7 +75,6 @@ Module StringPro
             End Select
             lngPos = lngPos + 1
         Loop
-        strWordInCmdLine = strGetWordInCmdLine
     End Function
 
     ' Returns the next word of a script line: one of = ( ) , or /*, a quoted "..." or [...] value
