@@ -1447,8 +1447,8 @@ Namespace WDReport
 
             Try
                 Dim j As Int16
-                Dim iPos1 As Integer  'Beginning position of group cells
-                Dim iPos2 As Integer  'Beginning position of group cells
+                Dim iTemplateRow As Integer  'Beginning row of the template range left over
+                Dim iTemplateColumn As Integer  'Beginning column of the template range left over
 
                 Do
                     'Read data from DataReader into DataBuffer.
@@ -1482,23 +1482,23 @@ Namespace WDReport
                     ' still at the original begin row.
                     If FillOrder = ReportBase.FillOrders.SameInGroupLevel Then
                         If IsCopyRange Then
-                            iPos1 = Range(0).EndCell.Row + 1
+                            iTemplateRow = Range(0).EndCell.Row + 1
                         Else
-                            iPos1 = RangeBeginRow(0)
+                            iTemplateRow = RangeBeginRow(0)
                         End If
                         ' Every deletion is at the same row because the rows below shift up after
                         ' each one.
                         For j = 1 To Range(0).Height
-                            Table.Cell(iPos1, 1).Delete(Word.WdDeleteCells.wdDeleteCellsEntireRow)
+                            Table.Cell(iTemplateRow, 1).Delete(Word.WdDeleteCells.wdDeleteCellsEntireRow)
                         Next
                     Else
                         If IsCopyRange Then
-                            iPos2 = Range(0).EndCell.Column + 1
+                            iTemplateColumn = Range(0).EndCell.Column + 1
                         Else
-                            iPos2 = RangeBeginColumn(0)
+                            iTemplateColumn = RangeBeginColumn(0)
                         End If
                         For j = 1 To Range(0).Width
-                            Table.Cell(1, iPos2).Delete(Word.WdDeleteCells.wdDeleteCellsEntireColumn)
+                            Table.Cell(1, iTemplateColumn).Delete(Word.WdDeleteCells.wdDeleteCellsEntireColumn)
                         Next
                     End If
                 End If
