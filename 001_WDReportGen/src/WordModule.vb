@@ -158,10 +158,10 @@ Module WordModule
     Friend Function GetDataSheetNameForChart(ByRef xlChart As Microsoft.Office.Interop.Excel.Chart) As String
         Dim intLeftBraceIndex As Short
         Dim intCommaIndex1 As Short
-        Dim intLeftQuoteIndex As Short
+        Dim intLeftParenIndex As Short
         Dim intSeriesEndIndex As Short
         Dim intCommaIndex2 As Short
-        Dim intRightQuoteIndex As Short
+        Dim intRightParenIndex As Short
         Dim intSeriesBeginIndex As Short
         Dim strSeriesFormula As String
         Dim strDataSheetName As String
@@ -172,16 +172,16 @@ Module WordModule
             End If
             strSeriesFormula = xlChart.SeriesCollection(1).Formula
             'get the first parameter x_name
-            intLeftQuoteIndex = InStr(1, strSeriesFormula, "(")
+            intLeftParenIndex = InStr(1, strSeriesFormula, "(")
             ' The first comma is taken as the end of the first argument.
             intCommaIndex1 = InStr(1, strSeriesFormula, ",")
             ' The second argument is skipped whatever its form: a parenthesised group up to its
             ' ")", a literal array up to its "}", or a plain reference up to the next comma.
             ' intSeriesBeginIndex ends on the character just before the third argument.
             If Mid(strSeriesFormula, intCommaIndex1 + 1, 1) = "(" Then
-                intLeftQuoteIndex = intCommaIndex1 + 2
-                intRightQuoteIndex = InStr(intLeftQuoteIndex, strSeriesFormula, ")")
-                intSeriesBeginIndex = intRightQuoteIndex + 1
+                intLeftParenIndex = intCommaIndex1 + 2
+                intRightParenIndex = InStr(intLeftParenIndex, strSeriesFormula, ")")
+                intSeriesBeginIndex = intRightParenIndex + 1
             ElseIf Mid(strSeriesFormula, intCommaIndex1 + 1, 1) = "{" Then
                 intLeftBraceIndex = intCommaIndex1 + 1
                 intSeriesEndIndex = InStr(intLeftBraceIndex, strSeriesFormula, "}")
@@ -193,9 +193,9 @@ Module WordModule
 
             'get name
             If Mid(strSeriesFormula, intSeriesBeginIndex + 1, 1) = "(" Then
-                intLeftQuoteIndex = intSeriesBeginIndex + 1
-                intRightQuoteIndex = InStr(intLeftQuoteIndex, strSeriesFormula, ")")
-                strDataSheetName = Mid(strSeriesFormula, intLeftQuoteIndex + 1, intRightQuoteIndex - intLeftQuoteIndex - 1)
+                intLeftParenIndex = intSeriesBeginIndex + 1
+                intRightParenIndex = InStr(intLeftParenIndex, strSeriesFormula, ")")
+                strDataSheetName = Mid(strSeriesFormula, intLeftParenIndex + 1, intRightParenIndex - intLeftParenIndex - 1)
             ElseIf Mid(strSeriesFormula, intSeriesBeginIndex + 1, 1) = "{" Then
                 intLeftBraceIndex = intSeriesBeginIndex + 1
                 intSeriesEndIndex = InStr(intLeftBraceIndex, strSeriesFormula, "}")
@@ -589,28 +589,24 @@ Module WordModule
     Public Sub GetCellColor(ByRef wdRange As Microsoft.Office.Interop.Word.Range, ByRef lngColor1 As Integer, ByRef lngColor2 As Integer,
                             ByRef lngColor3 As Integer)
         Dim intIndex As Integer
-        Dim intFormatCount As Integer
+        Dim intPositiveIndex As Integer
         Dim intNegtiveIndex As Integer
         Dim intCharIndex As Integer
         Dim strFormat As String
-        Dim aRange As Microsoft.Office.Interop.Word.Range
 
-        aRange = wdRange
-
-        strFormat = GetCellFormat(aRange.Text)
+        strFormat = GetCellFormat(wdRange.Text)
         intIndex = 1
-        intFormatCount = 0
+        intPositiveIndex = 0
         While intIndex <= Len(strFormat)
             ' Only the first two unescaped semicolons count; a backslash skips the character after
             ' it. In "a\;b;c;d" they fall at positions 5 and 7.
             Select Case Mid(strFormat, intIndex, 1)
                 Case ";"
-                    If intFormatCount > 0 Then
+                    If intPositiveIndex > 0 Then
                         intNegtiveIndex = intIndex
                         Exit While
                     Else
-                        ' intFormatCount holds the position of the first semicolon, not a count.
-                        intFormatCount = intIndex
+                        intPositiveIndex = intIndex
                     End If
                 Case "\"
                     intIndex = intIndex + 1
@@ -620,34 +616,33 @@ Module WordModule
             intIndex = intIndex + 1
         End While
 
-        If intFormatCount > 0 Then
+        If intPositiveIndex > 0 Then
             If intNegtiveIndex > 0 Then
-                lngColor1 = aRange.Characters(1).Font.Color
+                lngColor1 = wdRange.Characters(1).Font.Color
                 ' Colour 2 is read from the character after the first semicolon, or from that
                 ' semicolon when the section between is empty. Colour 3 works the same way after
                 ' the second. With "a\;b;c;d" they come from characters 6 and 8.
-                intCharIndex = CInt(IIf(intNegtiveIndex - intFormatCount - 1 > 0, _
-                                              intFormatCount + 1, intFormatCount))
+                intCharIndex = CInt(IIf(intNegtiveIndex - intPositiveIndex - 1 > 0, _
+                                              intPositiveIndex + 1, intPositiveIndex))
                 ' Positions in the text are used directly as Characters indexes.
-                lngColor2 = aRange.Characters(intCharIndex).Font.Color
+                lngColor2 = wdRange.Characters(intCharIndex).Font.Color
                 intCharIndex = CInt(IIf(Len(strFormat) - intNegtiveIndex > 0, _
                                               intNegtiveIndex + 1, intNegtiveIndex))
-                lngColor3 = aRange.Characters(intCharIndex).Font.Color
+                lngColor3 = wdRange.Characters(intCharIndex).Font.Color
             Else
-                lngColor1 = aRange.Characters(1).Font.Color
-                intCharIndex = CInt(IIf(Len(strFormat) - intFormatCount > 0, _
-                                              intFormatCount + 1, intFormatCount))
-                lngColor2 = aRange.Characters(intCharIndex).Font.Color
+                lngColor1 = wdRange.Characters(1).Font.Color
+                intCharIndex = CInt(IIf(Len(strFormat) - intPositiveIndex > 0, _
+                                              intPositiveIndex + 1, intPositiveIndex))
+                lngColor2 = wdRange.Characters(intCharIndex).Font.Color
                 ' With a single semicolon the third colour copies the first.
                 lngColor3 = lngColor1
             End If
         Else
             ' With no semicolon all three take the colour of the whole range.
-            lngColor1 = aRange.Font.Color
+            lngColor1 = wdRange.Font.Color
             lngColor2 = lngColor1
             lngColor3 = lngColor1
         End If
-        aRange = Nothing
     End Sub
 
     '--Get the field by special name.
