@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 3: DOCVARIABLE sets document variables from the first row, and the fields show them.
+' DOCVARIABLE sets document variables from the first row, and the fields show them.
 Public Class WordReportDocVariableTests
     <Fact>
     Public Sub DocVariableFieldsShowTheFirstRow()

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Jobs 1, 2 and 7: WordReport.exe runs a script of EXECSQL functions on the example DSN.
+' WordReport.exe runs a script of EXECSQL functions on the example DSN.
 Public Class WordReportRunTests
     Private Const Blank As String = "<document><p>x</p></document>"
 

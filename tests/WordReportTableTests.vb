@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 4 (issue 7): REPORT(TABLE=...) fills a table of the template through the Word stand-in.
+' REPORT(TABLE=...) fills a table of the template through the Word stand-in.
 Public Class WordReportTableTests
     Private Log As String
 
